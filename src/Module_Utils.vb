@@ -117,6 +117,8 @@ Module Module_Utils
     '   Combo
     ' ==================================================================================
 
+    Friend EventsAreEnabled As Boolean
+
     Friend Sub Combo_InitFromEnum(ByVal combo As System.Windows.Forms.ComboBox, _
                                   ByVal enumType As Type)
         Dim names() As String = [Enum].GetNames(enumType)

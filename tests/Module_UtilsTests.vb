@@ -1,0 +1,82 @@
+Public Class Module_UtilsTests
+
+    Private Enum Colours
+        Red
+        Green
+        Blue
+    End Enum
+
+    <Fact>
+    Public Sub Combo_InitFromEnum_FillsTheNamesInOrder()
+        Dim combo As New ComboBox
+        Combo_InitFromEnum(combo, GetType(Colours))
+        Assert.Equal(New Object() {"Red", "Green", "Blue"}, combo.Items.Cast(Of Object).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Combo_SetIndex_FromString_SelectsTrimmedMatchWithEventsDisabled()
+        Dim combo As New ComboBox
+        combo.Items.AddRange(New Object() {" Red ", "Green", "Blue "})
+        Dim seen As New List(Of Boolean)
+        AddHandler combo.SelectedIndexChanged, Sub() seen.Add(EventsAreEnabled)
+        EventsAreEnabled = True
+
+        Combo_SetIndex_FromString(combo, "Blue")
+        Assert.Equal(2, combo.SelectedIndex)
+        Assert.Equal(New Boolean() {False}, seen.ToArray())
+        Assert.True(EventsAreEnabled)
+
+        Combo_SetIndex_FromString(combo, "Purple")
+        Combo_SetIndex_FromString(combo, Nothing)
+        Assert.Equal(2, combo.SelectedIndex)
+    End Sub
+
+    <Fact>
+    Public Sub Combo_SetIndex_ClampsAndWritesBack()
+        Dim combo As New ComboBox
+        Dim index As Integer = 7
+        Combo_SetIndex(combo, index)
+        Assert.Equal(7, index)
+        Assert.Equal(-1, combo.SelectedIndex)
+
+        combo.Items.AddRange(New Object() {"a", "b", "c"})
+        Combo_SetIndex(combo, index)
+        Assert.Equal(2, index)
+        Assert.Equal(2, combo.SelectedIndex)
+        index = -4
+        Combo_SetIndex(combo, index)
+        Assert.Equal(0, index)
+        Assert.Equal(0, combo.SelectedIndex)
+    End Sub
+
+    <Fact>
+    Public Sub SmoothValue_Pow_Adaptive_StepsSnapsAndTakesBadSamplesAsZero()
+        Dim value As Single = 10
+        SmoothValue_Pow_Adaptive(value, 12, 0.5)
+        Assert.Equal(10.2F, value, 4)
+
+        ' A step of 3² × 1 / 1 = 9 would pass the target 4: it snaps there.
+        value = 1
+        SmoothValue_Pow_Adaptive(value, 4, 1)
+        Assert.Equal(4.0F, value)
+
+        ' From 0 the step 2² × 0.1 = 0.4 is not divided.
+        value = 0
+        SmoothValue_Pow_Adaptive(value, 2, 0.1)
+        Assert.Equal(0.4F, value, 4)
+
+        value = 10
+        SmoothValue_Pow_Adaptive(value, Single.NaN, 0.5)
+        Assert.Equal(5.0F, value, 4)
+        value = 10
+        SmoothValue_Pow_Adaptive(value, Single.PositiveInfinity, 0.5)
+        Assert.Equal(5.0F, value, 4)
+    End Sub
+
+    <Fact>
+    Public Sub GetEnumValue_GivesTheValueAndThrowsOnUnknownNames()
+        Assert.Equal(13S, GetEnumValue(GetType(Utils_MidiOut.Instruments), "Marimba"))
+        Assert.Throws(Of ArgumentException)(Function() GetEnumValue(GetType(Utils_MidiOut.Instruments), "Banjo"))
+    End Sub
+
+End Class
