@@ -7,6 +7,24 @@ Public Class Module_UtilsTests
     End Enum
 
     <Fact>
+    Public Sub SetReadOnlyTextBox_MakesItReadOnlyAndHidesTheCaretOnFocus()
+        Using form As New Form
+            Dim other As New Button
+            Dim tbox As New TextBox
+            form.Controls.AddRange(New Control() {other, tbox})
+            form.Show()
+            other.Focus()
+            SetReadOnlyTextBox(tbox)
+            StubLog.Clear()
+            tbox.Focus()
+            Application.DoEvents()
+            Assert.True(tbox.ReadOnly)
+            Assert.Equal(Cursors.Arrow, tbox.Cursor)
+            Assert.Equal({"HideCaret " & tbox.Handle.ToInt64()}, StubLog.Lines())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Combo_InitFromEnum_FillsTheNamesInOrder()
         Dim combo As New ComboBox
         Combo_InitFromEnum(combo, GetType(Colours))
