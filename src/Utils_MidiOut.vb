@@ -191,7 +191,7 @@ Friend Module Utils_MidiOut
         ' An instrument name that is not an Instruments member makes GetEnumValue throw.
         Dim Patch As Short = GetEnumValue(GetType(QualaVio.Utils_MidiOut.Instruments), instrument)
 
-        If Patch < 0 Then
+        If Patch <= 0 Then
             MidiOut_close()
         Else
             MidiOut_open(-1)

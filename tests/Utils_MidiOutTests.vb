@@ -42,4 +42,14 @@ Public Class Utils_MidiOutTests
         Assert.Empty(StubLog.Lines())
     End Sub
 
+    <Fact>
+    Public Sub MidiOut_Start_NoAudio_ClosesTheOutput()
+        MidiOut_Start("Vibraphone")
+        MidiOut_Start("No_Audio")
+        Assert.False(MidiOut_IsOpened())
+        StubLog.Clear()
+        HelperMidi_UpdateSound(53, 100)
+        Assert.Empty(StubLog.Lines())
+    End Sub
+
 End Class
