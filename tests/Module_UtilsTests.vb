@@ -24,6 +24,46 @@ Public Class Module_UtilsTests
         End Using
     End Sub
 
+    ' Mono names a managed program started from a backslash path "mono-sgen": its command line tells the helper apart.
+    Private Function HalProcesses() As Process()
+        Return Process.GetProcesses().Where(Function(p) CommandLine(p.Id).Contains("Pribevel_HAL.exe")).ToArray()
+    End Function
+
+    Private Function CommandLine(ByVal id As Integer) As String
+        Try
+            Return IO.File.ReadAllText("/proc/" & id & "/cmdline")
+        Catch ex As IO.IOException
+            Return ""
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub StartPribevelHAL_StartsOneHelper_StopPribevelHAL_EndsIt()
+        Using form As New Form
+            StartPribevelHAL(form)
+            StartPribevelHAL(form)
+            Dim started = HalProcesses()
+            Assert.Single(started)
+            Assert.False(started(0).HasExited)
+
+            StopPribevelHAL()
+            Assert.True(started(0).WaitForExit(5000))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartPribevelHAL_WithoutTheHelper_StartsNothing()
+        Dim folder = IO.Path.Combine(Application.StartupPath, "Pribevel_HAL")
+        IO.Directory.Move(folder, folder & ".away")
+        Try
+            StartPribevelHAL(New Form)
+            Assert.Empty(HalProcesses())
+            StopPribevelHAL()
+        Finally
+            IO.Directory.Move(folder & ".away", folder)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub Combo_InitFromEnum_FillsTheNamesInOrder()
         Dim combo As New ComboBox
