@@ -88,7 +88,7 @@ Friend Module Utils_MidiOut
         Public wMid As Short
         Public wPid As Short
         Public vDriverVersion As Integer
-        <VBFixedString(32), System.Runtime.InteropServices.MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> _
+        <VBFixedString(MAXPNAMELEN), MarshalAs(UnmanagedType.ByValTStr, SizeConst:=MAXPNAMELEN)> _
         Public szPname As String
         Public wTechnology As Short
         Public wVoices As Short
@@ -194,7 +194,7 @@ Friend Module Utils_MidiOut
         If Patch <= 0 Then
             MidiOut_close()
         Else
-            MidiOut_open(-1)
+            MidiOut_open(MIDI_MAPPER)
             MidiOut_ProgramChange(0, 0, Patch)
         End If
 
