@@ -100,7 +100,7 @@ Friend Module Utils_MidiOut
     Private Declare Function midiOutGetDevCaps Lib "winmm.dll" Alias "midiOutGetDevCapsA" (ByVal uDeviceID As Integer, ByRef lpCaps As MIDIOUTCAPS, ByVal uSize As Integer) As Integer
     Private Declare Function midiOutGetVolume Lib "winmm.dll" (ByVal uDeviceID As Integer, ByRef lpdwVolume As Integer) As Integer
     Private Declare Function midiOutSetVolume Lib "winmm.dll" (ByVal uDeviceID As Integer, ByVal dwVolume As Integer) As Integer
-    Private Declare Function midiOutGetErrorText Lib "winmm.dll" Alias "midiOutGetErrorTextA" (ByVal err_Renamed As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.VBByRefStr)> ByRef lpText As String, ByVal uSize As Integer) As Integer
+    Private Declare Function midiOutGetErrorText Lib "winmm.dll" Alias "midiOutGetErrorTextA" (ByVal wError As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpText As String, ByVal uSize As Integer) As Integer
     Private Declare Function MIDIOutOpen Lib "winmm.dll" Alias "midiOutOpen" (ByRef lphMidiOut As Integer, ByVal uDeviceID As Integer, ByVal dwCallback As Integer, ByVal dwInstance As Integer, ByVal dwFlags As Integer) As Integer
     Private Declare Function midiOutClose Lib "winmm.dll" (ByVal hMidiOut As Integer) As Integer
     Private Declare Function midiOutPrepareHeader Lib "winmm.dll" (ByVal hMidiOut As Integer, ByRef lpMidiOutHdr As MIDIHDR, ByVal uSize As Integer) As Integer
@@ -189,7 +189,7 @@ Friend Module Utils_MidiOut
     Public Sub MidiOut_Start(ByVal instrument As String)
 
         ' An instrument name that is not an Instruments member makes GetEnumValue throw.
-        Dim Patch As Short = GetEnumValue(GetType(QualaVio.Utils_MidiOut.Instruments), instrument)
+        Dim Patch As Short = GetEnumValue(GetType(Instruments), instrument)
 
         If Patch <= 0 Then
             MidiOut_close()
